@@ -6,22 +6,25 @@ Module Program
         Listen(21, Sub(s) FtpServer.Session(s, args(0)))
     End Sub
 
+    ' Serves each connection on the port in a thread of its own.
     Sub Listen(port As Integer, session As Action(Of NetworkStream))
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
         Call New Thread(Sub()
                             Do
                                 Dim client = listener.AcceptTcpClient()
-                                Call New Thread(Sub()
-                                                    Try
-                                                        session(client.GetStream())
-                                                    Catch ex As EndOfStreamException ' the client went away
-                                                    Catch ex As Exception
-                                                        Console.Error.WriteLine(ex.Message)
-                                                    End Try
-                                                    client.Close()
-                                                End Sub).Start()
+                                Call New Thread(Sub() Serve(client, session)).Start()
                             Loop
                         End Sub).Start()
+    End Sub
+
+    Sub Serve(client As TcpClient, session As Action(Of NetworkStream))
+        Try
+            session(client.GetStream())
+        Catch ex As EndOfStreamException ' the client went away
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
+        End Try
+        client.Close()
     End Sub
 End Module

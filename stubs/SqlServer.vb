@@ -10,7 +10,7 @@ Module SqlServer
             Select Case type
                 Case &H12 ' PRELOGIN: VERSION at offset 11, ENCRYPTION = 2 (not supported) at 17
                     w.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 16, 0, 0, 0, 0, 0, 2})
-                Case &H10 ' LOGIN7: the collation (ENVCHANGE), then LOGINACK for TDS 7.4
+                Case &H10 ' LOGIN7: the collation Latin1 (ENVCHANGE; LCID 0x409, sort 52), then LOGINACK for TDS 7.4
                     w.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0})
                     Dim name = Encoding.Unicode.GetBytes("SmsDb")
                     w.Write(CByte(&HAD))
@@ -88,7 +88,7 @@ Module SqlServer
                 w.Write(CByte(&H81)) ' COLMETADATA
                 w.Write(CShort(rd.FieldCount))
                 For i = 0 To rd.FieldCount - 1
-                    Dim name = Encoding.Unicode.GetBytes(rd.GetName(i))
+                    Dim name = Encoding.Unicode.GetBytes(rd.GetName(i)) ' user type, nullable, NVARCHAR(4000) in Latin1, name
                     w.Write(New Byte() {0, 0, 0, 0, 1, 0, &HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34, CByte(name.Length \ 2)})
                     w.Write(name)
                 Next
