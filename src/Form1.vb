@@ -41,9 +41,9 @@ Public Class Form1
             da.SelectCommand.Parameters.AddWithValue("@userid", If(Wapuserid, ""))
             da.Fill(tab1)
 
-            ' A "~" in the message selects the account's own gateway. Only then is the message
-            ' recorded in SENDSMS.
-            If InStr(Me.msgdet, "~") <> 0 Then
+            ' A "~" in the message selects the account's own gateway. Only then, and only for an
+            ' account that the check above found, is the message recorded in SENDSMS.
+            If InStr(Me.msgdet, "~") <> 0 And tab1.Rows.Count <> 0 Then
                 str = "Insert into SENDSMS(userid,senddate,simno,CREDIT,MobileNo,MsgDet,delstatus) values ("
                 str = str & "@userid"
                 str = str & ",'" & Format(Today.Date, "yyyy-MM-dd") & "'"
@@ -90,9 +90,9 @@ Public Class Form1
                 s.Dispose()
             End If
             If InStr(Me.msgdet, "~") <> 0 Then
-                address = Me.waurl & "?number=" & MobileNo & "&message=" & msgdet & "&pdflink=" & "https://www.docs.example/doc/" & Me.FileName
+                address = Me.waurl & "?number=" & MobileNo & "&message=" & Uri.EscapeDataString(msgdet) & "&pdflink=" & "https://www.docs.example/doc/" & Me.FileName
             Else
-                address = "https://www.gateway.example/WAAutoSMS.aspx?id=" & Me.Wapuserid & "&PWD=" & Me.Wapuserid & "&mob=" & MobileNo & "&msg=" & Me.msgdet & "&filename=" & Me.FileName
+                address = "https://www.gateway.example/WAAutoSMS.aspx?id=" & Me.Wapuserid & "&PWD=" & Me.Wapuserid & "&mob=" & MobileNo & "&msg=" & Uri.EscapeDataString(Me.msgdet) & "&filename=" & Me.FileName
             End If
 
             request = DirectCast(WebRequest.Create(address), HttpWebRequest)

@@ -22,24 +22,25 @@ Public Class JobTests
 
     <Fact>
     Sub TildeMessageIsRecordedUploadedAndSentThroughTheAccountsGateway()
-        Start(Det("u1", "doc.pdf", Local, "Hi~", "there"))
-        Assert.Equal($"u1|{Date.Today:yyyy-MM-dd}|SIMA|1|9999|Hi~there|1", Sql("select * from SENDSMS"))
+        Start(Det("u1", "doc.pdf", Local, "Tea & cake~", " #2"))
+        Assert.Equal($"u1|{Date.Today:yyyy-MM-dd}|SIMA|1|9999|Tea & cake~ #2|1", Sql("select * from SENDSMS"))
         Assert.Equal(File.ReadAllBytes(Local), File.ReadAllBytes(Uploaded))
-        Assert.Equal("http://127.0.0.1/send?number=9999&message=Hi~there&pdflink=https://www.docs.example/doc/doc.pdf", Gateway())
+        Assert.Equal("http://127.0.0.1/send?number=9999&message=Tea%20%26%20cake~%20%232&pdflink=https://www.docs.example/doc/doc.pdf", Gateway())
     End Sub
 
     <Fact>
     Sub PlainMessageOfItsFirst27LinesGoesToTheCentralGatewayWithNoRow()
-        Start(Det("u1", "doc.pdf", Local, Enumerable.Range(1, 30).Select(Function(i) "m" & i).ToArray()))
+        Start(Det("u1", "doc.pdf", Local, Enumerable.Range(1, 30).Select(Function(i) "m" & i & " &").ToArray()))
         Assert.Equal("", Sql("select * from SENDSMS"))
         Assert.True(File.Exists(Uploaded))
         Assert.Equal("https://www.gateway.example/WAAutoSMS.aspx?id=u1&PWD=u1&mob=9999&msg=" &
-                     String.Concat(Enumerable.Range(1, 27).Select(Function(i) "m" & i)) & "&filename=doc.pdf", Gateway())
+                     String.Concat(Enumerable.Range(1, 27).Select(Function(i) "m" & i & "%20%26")) & "&filename=doc.pdf", Gateway())
     End Sub
 
     <Fact>
-    Sub DisabledAccountGetsTheBoxAndNothingIsSent()
-        Start(Det("u2", "doc.pdf", Local, "Hello"), box:=True)
+    Sub DisabledAccountGetsTheBoxAndNothingIsRecordedOrSent()
+        Start(Det("u2", "doc.pdf", Local, "Hi~"), box:=True)
+        Assert.Equal("", Sql("select * from SENDSMS"))
         Assert.False(File.Exists(Uploaded))
         Assert.Equal("", Gateway())
     End Sub
