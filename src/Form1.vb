@@ -21,14 +21,12 @@ Public Class Form1
             Dim data As String
             Dim streamResponse As Stream
 
-            Dim dr As SqlDataReader
             Dim cn As New SqlConnection
             Dim cmd As New SqlCommand
             Dim tab1 As New DataTable
             Dim da As New SqlDataAdapter
             Dim str As String
             Dim constr As String
-            Dim tabqry As String
             constr = String.Format("Persist Security Info = False;Data Source =db.example;Initial Catalog =SmsDb;user id =<DB_USER>;password=<DB_PASSWORD>;")
             cn = New SqlConnection(constr)
             cn.Open()
@@ -116,7 +114,6 @@ Public Class Form1
     Private Sub Form1_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         Try
             Dim s As String
-            Dim cnt As Integer
             ' Dir returns "" when the file is absent, and End then exits the process without
             ' sending anything.
             s = Dir(Application.StartupPath & "\" & "waDet.txt")
