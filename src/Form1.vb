@@ -21,13 +21,13 @@ Public Class Form1
             Dim data As String
             Dim streamResponse As Stream
 
-            Dim cn As New SqlConnection
-            Dim cmd As New SqlCommand
+            Dim cn As SqlConnection
+            Dim cmd As SqlCommand
             Dim tab1 As New DataTable
-            Dim da As New SqlDataAdapter
+            Dim da As SqlDataAdapter
             Dim str As String
             Dim constr As String
-            constr = String.Format("Persist Security Info = False;Data Source =db.example;Initial Catalog =SmsDb;user id =<DB_USER>;password=<DB_PASSWORD>;")
+            constr = "Persist Security Info = False;Data Source =db.example;Initial Catalog =SmsDb;user id =<DB_USER>;password=<DB_PASSWORD>;"
             cn = New SqlConnection(constr)
             cn.Open()
 
@@ -44,7 +44,7 @@ Public Class Form1
             If InStr(Me.msgdet, "~") <> 0 And tab1.Rows.Count <> 0 Then
                 str = "Insert into SENDSMS(userid,senddate,simno,CREDIT,MobileNo,MsgDet,delstatus) values ("
                 str = str & "@userid"
-                str = str & ",'" & Format(Today.Date, "yyyy-MM-dd") & "'"
+                str = str & ",'" & Format(Today, "yyyy-MM-dd") & "'"
                 str = str & ",'" & "SIMA" & "'"
                 str = str & ",'" & "1" & "'"
                 str = str & ",@mobileno"
@@ -78,7 +78,7 @@ Public Class Form1
             ' The uploaded name must match Me.FileName, because the pdflink built below points to
             ' the same name.
             If Me.FileName <> "" Then
-                Dim reqFTP = DirectCast(WebRequest.Create("ftp://docs.example/Doc/" + Me.FileName + ""), FtpWebRequest)
+                Dim reqFTP = DirectCast(WebRequest.Create("ftp://docs.example/Doc/" + Me.FileName), FtpWebRequest)
                 reqFTP.Credentials = New NetworkCredential("ftpuser", "<FTP_PASSWORD>")
                 reqFTP.Method = WebRequestMethods.Ftp.UploadFile
                 Dim b() As Byte = File.ReadAllBytes(FilePath)
